@@ -1,0 +1,45 @@
+Public Class DBCastTests
+
+    Private Const Sales As String = "CREATE TABLE Sales (ID INTEGER, Qty TEXT(255), Price TEXT(255), Note TEXT(255), Amt DOUBLE)"
+    Private Const Rows As String = "INSERT INTO Sales VALUES (1, ' 12 ', '3.14159', 'a', 1.5), (2, 'abc', '12.5元', 'b', 2), (3, NULL, '7', 'c', 3)"
+
+    Private ReadOnly db As New DBCast()
+
+    ' Builds the tables in a new temp file, the way a caller would, and gives its connection string.
+    Private Shared Function NewDb(ParamArray sqls As String()) As String
+        Dim connStr = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".db")
+        Using conn As New OleDbConnection(connStr)
+            conn.Open()
+            For Each sql In sqls
+                Using cmd As New OleDbCommand(sql, conn)
+                    cmd.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+        Return connStr
+    End Function
+
+    Private Shared Function Column(connStr As String, fieldName As String) As Double()
+        Dim values As New List(Of Double)
+        Using conn As New OleDbConnection(connStr)
+            conn.Open()
+            Using cmd As New OleDbCommand("SELECT [" & fieldName & "] FROM Sales ORDER BY ID", conn)
+                Using reader = cmd.ExecuteReader()
+                    Do While reader.Read()
+                        values.Add(CDbl(reader(0)))
+                    Loop
+                End Using
+            End Using
+        End Using
+        Return values.ToArray()
+    End Function
+
+    <Fact>
+    Public Sub GetFieldType2_NamesTheTypeOfAField()
+        Dim connStr = NewDb(Sales)
+        Assert.Equal("TEXT", db.GetFieldType2(connStr, "Sales", "Qty"))
+        Assert.Equal("DOUBLE", db.GetFieldType2(connStr, "Sales", "Amt"))
+        Assert.Equal("未知类型", db.GetFieldType2(connStr, "Sales", "Nope"))
+    End Sub
+
+End Class
