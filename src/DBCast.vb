@@ -27,7 +27,7 @@ Public Class DBCast
             conn.Open()
             sb.Append(Now() & " 表 " & tableName & " ：")
             Dim GetSTR As String = ""
-            Dim fields() As String = fieldList.Split(","c)
+            Dim fields() As String = fieldList.Split(","c, StringSplitOptions.RemoveEmptyEntries)
             If fields.Length = 0 Then
                 CheckNoNum = "错误：字段列表为空！"
                 Return CheckNoNum
@@ -59,10 +59,10 @@ Public Class DBCast
                             For j As Integer = 0 To sdr.FieldCount - 1
                                 aCol = sdr.GetName(j)
                                 aVal = sdr.GetValue(j)
-                                If aVal = DBNull.Value Then
-                                    GetSTR = ""
+                                If aVal Is DBNull.Value Then
+                                    aVal = ""
                                 Else
-                                    GetSTR = aVal.ToString()
+                                    aVal = aVal.ToString()
                                 End If
                                 GetSTR = GetSTR & aCol & " : " & aVal & " "
                             Next j

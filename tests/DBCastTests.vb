@@ -42,4 +42,23 @@ Public Class DBCastTests
         Assert.Equal("未知类型", db.GetFieldType2(connStr, "Sales", "Nope"))
     End Sub
 
+    <Fact>
+    Public Sub CheckNoNum_ReportsTheRowsOfANonNumericField()
+        Dim connStr = NewDb(Sales, Rows)
+        Assert.Equal("", db.CheckNoNum(connStr, "Sales", "Amt"))
+
+        Dim report = db.CheckNoNum(connStr, "Sales", "Amt,Nope,Qty")
+        Assert.Contains("警告：字段不存在，跳过", report)
+        Assert.Contains("非数字", report)
+        Assert.Contains("Qty : abc ", report)
+        Assert.Contains("Qty :  Price : 7 ", report)
+    End Sub
+
+    <Fact>
+    Public Sub CheckNoNum_ReportsAnEmptyListAndAFailure()
+        Assert.Equal("错误：字段列表为空！", db.CheckNoNum(NewDb(Sales), "Sales", ""))
+        Dim missing = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString(), "sales.db")
+        Assert.StartsWith("查找 非数字 失败：", db.CheckNoNum(missing, "Sales", "Qty"))
+    End Sub
+
 End Class
