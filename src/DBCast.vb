@@ -102,7 +102,7 @@ Public Class DBCast
             conn = New OleDbConnection(connStr)
             conn.Open()
             sb.Append(Now() & " 表 " & tableName & " ：")
-            Dim fields() As String = fieldList.Split(","c)
+            Dim fields() As String = fieldList.Split(","c, StringSplitOptions.RemoveEmptyEntries)
             If fields.Length = 0 Then
                 toNumSub = "错误：字段列表为空！"
                 Return toNumSub

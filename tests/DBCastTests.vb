@@ -61,4 +61,29 @@ Public Class DBCastTests
         Assert.StartsWith("查找 非数字 失败：", db.CheckNoNum(missing, "Sales", "Qty"))
     End Sub
 
+    <Fact>
+    Public Sub toNumSub_ConvertsTextFieldsToNumbers()
+        Dim connStr = NewDb(Sales, Rows)
+        Dim report = db.toNumSub(connStr, "Sales", "Qty,Amt,Nope")
+        Assert.Contains("Qty 转换√", report)
+        Assert.Contains("Amt √", report)
+        Assert.Contains("警告：字段不存在，跳过", report)
+        Assert.EndsWith("数字化√ ", report)
+        Assert.Equal("DOUBLE", db.GetFieldType2(connStr, "Sales", "Qty"))
+        Assert.Equal({12.0, 0, 0}, Column(connStr, "Qty"))
+        Assert.Equal("TEXT", db.GetFieldType2(connStr, "Sales", "Qty_Old"))
+
+        Assert.EndsWith("数字化√ ", db.toNumSub(connStr, "Sales", "Price", True, True))
+        Assert.Equal("CURRENCY", db.GetFieldType2(connStr, "Sales", "Price"))
+        Assert.Equal({3.1416, 0, 7}, Column(connStr, "Price"))
+        Assert.Equal("未知类型", db.GetFieldType2(connStr, "Sales", "Price_Old"))
+    End Sub
+
+    <Fact>
+    Public Sub toNumSub_ReportsAnEmptyListAndAnEmptyTable()
+        Dim connStr = NewDb(Sales)
+        Assert.Equal("错误：字段列表为空！", db.toNumSub(connStr, "Sales", ""))
+        Assert.StartsWith("处理失败：", db.toNumSub(connStr, "Sales", "Qty"))
+    End Sub
+
 End Class
