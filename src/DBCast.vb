@@ -26,7 +26,6 @@ Public Class DBCast
             conn = New OleDbConnection(connStr)
             conn.Open()
             sb.Append(Now() & " 表 " & tableName & " ：")
-            Dim GetSTR As String = ""
             Dim fields() As String = fieldList.Split(","c, StringSplitOptions.RemoveEmptyEntries)
             If fields.Length = 0 Then
                 CheckNoNum = "错误：字段列表为空！"
@@ -47,6 +46,7 @@ Public Class DBCast
                 If IsNumericType(fieldtype) Then
                     sb.Append(fieldName & " √ ")
                 Else
+                    Dim GetSTR As String = ""
                     ' Values are trimmed before IsNumeric, so " 12 " passes as a number.
                     Dim sqlSTR As String = "select * from [" & tableName & "] WHERE not IsNumeric(trim([" & fieldName & "])) "
                     Using cmd As New OleDbCommand(sqlSTR, conn)
@@ -71,7 +71,6 @@ Public Class DBCast
                     End Using
                     sb.Append(" 非数字 " & GetSTR)
                     CheckNoNum = sb.ToString
-                    Return CheckNoNum
                 End If
             Next
         Catch ex As Exception
@@ -123,20 +122,19 @@ Public Class DBCast
                     sb.Append(fieldName & " √ ")
                 Else
                     Dim oldFld As String = fieldName & "_Old"
-                    ' An existing _Old column is kept as it is and is not refilled from the
-                    ' current field.
+                    ' An existing _Old column is reused, and refilled from the current field.
                     If Not IsFieldExists(conn, tableName, oldFld) Then
                         Using cmd As New OleDbCommand("ALTER TABLE [" & tableName & "] ADD COLUMN [" & oldFld & "] TEXT(255)", conn)
                             cmd.ExecuteNonQuery()
                         End Using
-
-                        ' The copy must finish before the drop below, because the backup is the
-                        ' only source for the conversion.
-                        Using cmd As New OleDbCommand("UPDATE [" & tableName & "] SET [" & oldFld & "] = [" & fieldName & "]", conn)
-                            cmd.ExecuteNonQuery()
-                        End Using
                     Else
                     End If
+
+                    ' The copy must finish before the drop below, because the backup is the
+                    ' only source for the conversion.
+                    Using cmd As New OleDbCommand("UPDATE [" & tableName & "] SET [" & oldFld & "] = [" & fieldName & "]", conn)
+                        cmd.ExecuteNonQuery()
+                    End Using
                     ' There is no transaction. If a later step fails, the original column is
                     ' already gone and its data remains only in _Old.
                     Using cmd As New OleDbCommand("ALTER TABLE [" & tableName & "] DROP COLUMN [" & fieldName & "]", conn)
@@ -207,7 +205,7 @@ Public Class DBCast
     '判断数据类型是否数字
     Private Function IsNumericType(fldType As Object) As Boolean
         Select Case LCase(fldType.ToString)
-            Case "integer", "double", "currency", "decimal"
+            Case "integer", "double", "currency", "decimal", "single", "numeric"
                 Return True
         End Select
         Return False
@@ -241,9 +239,9 @@ Public Class DBCast
         Dim newFld As String = targetFld & "_Temp"
         Dim sqlCmd As String
         Try
-            ' Rows whose trimmed text is not numeric are overwritten with 0 in the backup column,
-            ' so their original text is not kept.
-            sqlCmd = "UPDATE [" & tableName & "] SET [" & oldFld & "] = 0 WHERE not IsNumeric(trim([" & oldFld & "])) "
+            ' Rows whose trimmed text is not numeric get 0 in the new field; the backup column keeps
+            ' their text.
+            sqlCmd = "UPDATE [" & tableName & "] SET [" & targetFld & "] = 0 WHERE not IsNumeric(trim([" & oldFld & "])) "
             Using cmd As New OleDbCommand(sqlCmd, conn)
                 cmd.ExecuteNonQuery()
             End Using
@@ -274,13 +272,13 @@ Public Class DBCast
                 End Using
             End If
             Using cmd As New OleDbCommand(
-            "SELECT Count(*) FROM [" & tableName & "] WHERE [" & newFld & "] IS NOT NULL", conn)
+            "SELECT Count(*) FROM [" & tableName & "] WHERE [" & newFld & "] IS NULL", conn)
 
-                ' Since every row was set to 0 above, this count equals the row count. An empty
-                ' table therefore throws here.
-                Dim validCount As Integer = CInt(cmd.ExecuteScalar())
+                ' Every row was set to 0 above, so no row should be left without a value. An empty
+                ' table has none to check.
+                Dim nullCount As Integer = CInt(cmd.ExecuteScalar())
 
-                If validCount = 0 Then
+                If nullCount > 0 Then
                     Throw New Exception("数据处理失败，临时新字段无有效数据")
                 End If
             End Using

@@ -47,9 +47,9 @@ Public Class DBCastTests
         Dim connStr = NewDb(Sales, Rows)
         Assert.Equal("", db.CheckNoNum(connStr, "Sales", "Amt"))
 
-        Dim report = db.CheckNoNum(connStr, "Sales", "Amt,Nope,Qty")
+        Dim report = db.CheckNoNum(connStr, "Sales", "Amt,Nope,Price,Qty")
         Assert.Contains("警告：字段不存在，跳过", report)
-        Assert.Contains("非数字", report)
+        Assert.Contains("Price : 12.5元", report)
         Assert.Contains("Qty : abc ", report)
         Assert.Contains("Qty :  Price : 7 ", report)
     End Sub
@@ -63,7 +63,7 @@ Public Class DBCastTests
 
     <Fact>
     Public Sub toNumSub_ConvertsTextFieldsToNumbers()
-        Dim connStr = NewDb(Sales, Rows)
+        Dim connStr = NewDb(Sales, Rows, "ALTER TABLE Sales ADD COLUMN Qty_Old TEXT(255)")
         Dim report = db.toNumSub(connStr, "Sales", "Qty,Amt,Nope")
         Assert.Contains("Qty 转换√", report)
         Assert.Contains("Amt √", report)
@@ -71,7 +71,7 @@ Public Class DBCastTests
         Assert.EndsWith("数字化√ ", report)
         Assert.Equal("DOUBLE", db.GetFieldType2(connStr, "Sales", "Qty"))
         Assert.Equal({12.0, 0, 0}, Column(connStr, "Qty"))
-        Assert.Equal("TEXT", db.GetFieldType2(connStr, "Sales", "Qty_Old"))
+        Assert.Contains("Qty_Old : abc", db.CheckNoNum(connStr, "Sales", "Qty_Old"))
 
         Assert.EndsWith("数字化√ ", db.toNumSub(connStr, "Sales", "Price", True, True))
         Assert.Equal("CURRENCY", db.GetFieldType2(connStr, "Sales", "Price"))
@@ -80,10 +80,10 @@ Public Class DBCastTests
     End Sub
 
     <Fact>
-    Public Sub toNumSub_ReportsAnEmptyListAndAnEmptyTable()
-        Dim connStr = NewDb(Sales)
-        Assert.Equal("错误：字段列表为空！", db.toNumSub(connStr, "Sales", ""))
-        Assert.StartsWith("处理失败：", db.toNumSub(connStr, "Sales", "Qty"))
+    Public Sub toNumSub_ReportsAnEmptyListAndAFailure()
+        Assert.Equal("错误：字段列表为空！", db.toNumSub(NewDb(Sales), "Sales", ""))
+        Dim missing = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString(), "sales.db")
+        Assert.StartsWith("处理失败：", db.toNumSub(missing, "Sales", "Qty"))
     End Sub
 
 End Class
