@@ -1,7 +1,10 @@
 Public Class DBCastTests
 
-    Private Const Sales As String = "CREATE TABLE Sales (ID INTEGER, Qty TEXT(255), Price TEXT(255), Note TEXT(255), Amt DOUBLE)"
-    Private Const Rows As String = "INSERT INTO Sales VALUES (1, ' 12 ', '3.14159', 'a', 1.5), (2, 'abc', '12.5元', 'b', 2), (3, NULL, '7', 'c', 3)"
+    Private Const Sales As String = "CREATE TABLE Sales (ID INTEGER, Qty TEXT(255), Price TEXT(255), Amt DOUBLE)"
+    Private Const Rows As String = "INSERT INTO Sales VALUES (1, ' 12 ', '3.14159', 1.5), (2, 'abc', '12.5元', 2), (3, NULL, '7', 3)"
+
+    ' A Data Source in a folder that does not exist, so opening the connection fails.
+    Private Shared ReadOnly Missing As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString(), "sales.db")
 
     Private ReadOnly db As New DBCast()
 
@@ -57,8 +60,7 @@ Public Class DBCastTests
     <Fact>
     Public Sub CheckNoNum_ReportsAnEmptyListAndAFailure()
         Assert.Equal("错误：字段列表为空！", db.CheckNoNum(NewDb(Sales), "Sales", ""))
-        Dim missing = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString(), "sales.db")
-        Assert.StartsWith("查找 非数字 失败：", db.CheckNoNum(missing, "Sales", "Qty"))
+        Assert.StartsWith("查找 非数字 失败：", db.CheckNoNum(Missing, "Sales", "Qty"))
     End Sub
 
     <Fact>
@@ -82,8 +84,7 @@ Public Class DBCastTests
     <Fact>
     Public Sub toNumSub_ReportsAnEmptyListAndAFailure()
         Assert.Equal("错误：字段列表为空！", db.toNumSub(NewDb(Sales), "Sales", ""))
-        Dim missing = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString(), "sales.db")
-        Assert.StartsWith("处理失败：", db.toNumSub(missing, "Sales", "Qty"))
+        Assert.StartsWith("处理失败：", db.toNumSub(Missing, "Sales", "Qty"))
     End Sub
 
 End Class
