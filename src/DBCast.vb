@@ -42,8 +42,8 @@ Public Class DBCast
 
                 ' The mapped type name is compared here, so SmallInt counts as numeric because it
                 ' maps to "INTEGER". Any lookup failure gives "未知类型", which counts as non-numeric.
-                Dim fieldtype As String = GetFieldType2(connStr, tableName, fieldName).ToString
-                If IsNumericType(fieldtype) Then
+                Dim fieldType As String = GetFieldType2(connStr, tableName, fieldName)
+                If IsNumericType(fieldType) Then
                     sb.Append(fieldName & " √ ")
                 Else
                     Dim GetSTR As String = ""
@@ -54,8 +54,6 @@ Public Class DBCast
                         Do While sdr.Read()
                             Dim aCol As String
                             Dim aVal As Object
-                            Dim [Cstr] = sdr(0)
-                            Dim Nstr = sdr(fieldName)
                             For j As Integer = 0 To sdr.FieldCount - 1
                                 aCol = sdr.GetName(j)
                                 aVal = sdr.GetValue(j)
