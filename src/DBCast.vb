@@ -46,7 +46,7 @@ Public Class DBCast
                 If IsNumericType(fieldType) Then
                     sb.Append(fieldName & " √ ")
                 Else
-                    Dim GetSTR As String = ""
+                    Dim rowsText As String = ""
                     ' Values are trimmed before IsNumeric, so " 12 " passes as a number.
                     Dim sqlSTR As String = "select * from [" & tableName & "] WHERE not IsNumeric(trim([" & fieldName & "])) "
                     Using cmd As New OleDbCommand(sqlSTR, conn)
@@ -62,12 +62,12 @@ Public Class DBCast
                                 Else
                                     aVal = aVal.ToString()
                                 End If
-                                GetSTR = GetSTR & aCol & " : " & aVal & " "
+                                rowsText = rowsText & aCol & " : " & aVal & " "
                             Next j
                         Loop
                         sdr.Close()
                     End Using
-                    sb.Append(" 非数字 " & GetSTR)
+                    sb.Append(" 非数字 " & rowsText)
                     CheckNoNum = sb.ToString
                 End If
             Next
