@@ -125,7 +125,6 @@ Public Class DBCast
                         Using cmd As New OleDbCommand("ALTER TABLE [" & tableName & "] ADD COLUMN [" & oldFld & "] TEXT(255)", conn)
                             cmd.ExecuteNonQuery()
                         End Using
-                    Else
                     End If
 
                     ' The copy must finish before the drop below, because the backup is the
