@@ -177,8 +177,8 @@ Public Class DBCast
         End Try
     End Function
 
-    '获取字段类型e
-    Public Function GetFieldType2(connStr As String, tableName As String, fieldName As String) As String '获取字段类型
+    '获取字段类型
+    Public Function GetFieldType2(connStr As String, tableName As String, fieldName As String) As String
         tableName = Replace(tableName, "]", "")
         fieldName = Replace(fieldName, "]", "")
         Using conn As New OleDbConnection(connStr)
